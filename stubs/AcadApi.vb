@@ -146,7 +146,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
 
     Public Enum OpenMode
         ForRead
-        ForWrite
     End Enum
 
     Public Class DBObject
@@ -241,9 +240,9 @@ Namespace Autodesk.AutoCAD.EditorInput
                 Console.Write(options.Message)
                 Dim answer = Console.ReadLine()?.Trim()
                 If String.IsNullOrEmpty(answer) Then Return New PromptPointResult With {.Status = PromptStatus.Cancel}
-                Dim xyz = answer.Split(","c), c(2) As Double
+                Dim xyz = answer.Split(","c)
                 If xyz.Length >= 2 AndAlso xyz.Length <= 3 AndAlso xyz.All(Function(n) Double.TryParse(n, NumberStyles.Float, CultureInfo.InvariantCulture, Nothing)) Then
-                    c = Array.ConvertAll(xyz, Function(n) Double.Parse(n, CultureInfo.InvariantCulture))
+                    Dim c = Array.ConvertAll(xyz, Function(n) Double.Parse(n, CultureInfo.InvariantCulture))
                     Return New PromptPointResult With {.Status = PromptStatus.OK, .Value = New Point3d(c(0), c(1), If(c.Length = 3, c(2), 0))}
                 End If
                 Dim word = options.Keywords.Split(" "c).FirstOrDefault(Function(k) k.StartsWith(answer, StringComparison.OrdinalIgnoreCase))
