@@ -359,16 +359,17 @@ Public Class MyCommands
     <LispFunction("DisplayInsNote")>
     Public Function DisplayInsNote(rb As ResultBuffer) As Object
         Dim tv As Object
-        Dim fIN As New frmInsNote
-        ' The arguments become the dialog's starting values.
-        fIN.DialogValues = rb
-        fIN.ShowDialog()
-        ' Only OK returns the edited values; closing the dialog any other way returns nil.
-        If fIN.DialogResult = DialogResult.OK Then
-            tv = fIN.DialogValues
-        Else
-            tv = New TypedValue(LispDataType.Nil)
-        End If
+        Using fIN As New frmInsNote
+            ' The arguments become the dialog's starting values.
+            fIN.DialogValues = rb
+            fIN.ShowDialog()
+            ' Only OK returns the edited values; closing the dialog any other way returns nil.
+            If fIN.DialogResult = DialogResult.OK Then
+                tv = fIN.DialogValues
+            Else
+                tv = New TypedValue(LispDataType.Nil)
+            End If
+        End Using
         Return tv
     End Function
 

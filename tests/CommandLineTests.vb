@@ -91,11 +91,14 @@ Public Class CommandLineTests
 
     <Fact>
     Public Sub DisplayInsNoteReturnsTheEditedLinesOnOKAndNilOnCancel()
+        Dim dialog As Form = Nothing
         Dim edited = Run("(DisplayInsNote ""a"" ""b"")", Sub(f)
+                                                           dialog = f
                                                            f.Controls.OfType(Of TextBox).First().AppendText(vbCrLf & "c")
                                                            f.AcceptButton.PerformClick()
                                                        End Sub)
         Assert.Contains("Command: (""a"" ""b"" ""c"")", edited)
+        Assert.True(dialog.IsDisposed)
         Assert.Contains("Command: nil", Run("(DisplayInsNote ""a"")", Sub(f) f.CancelButton.PerformClick()))
     End Sub
 End Class
