@@ -16,11 +16,11 @@ Public Class MyCommands
         Private handle As System.Runtime.InteropServices.GCHandle
 
         ' Sets the object to the pinned state
-        Public Sub New(ByVal obj As Object)
-            If obj Is Nothing Then
+        Public Sub New(ByVal objectToPin As Object)
+            If objectToPin Is Nothing Then
                 Throw New ArgumentNullException("objectToPin")
             End If
-            handle = System.Runtime.InteropServices.GCHandle.Alloc(obj, GCHandleType.Pinned)
+            handle = System.Runtime.InteropServices.GCHandle.Alloc(objectToPin, GCHandleType.Pinned)
         End Sub
 
         ' Retrieves the pinned object address
