@@ -176,7 +176,7 @@ Public Class MyCommands
     <LispFunction("SetFoo")>
     Public Function SetFoo(rb As ResultBuffer) As Object
         Dim ed As Editor = Core.Application.DocumentManager.MdiActiveDocument.Editor
-        Dim db As Document = Core.Application.DocumentManager.MdiActiveDocument
+        Dim doc As Document = Core.Application.DocumentManager.MdiActiveDocument
         ' Any argument at all leaves this as Nil, so foo is cleared rather than set to the
         ' argument.
         Dim tv As New TypedValue(LispDataType.Nil)
@@ -184,7 +184,7 @@ Public Class MyCommands
             tv = New TypedValue(LispDataType.Text, "Default Value")
             ed.WriteMessage(vbLf + "String assigned to FOO" + vbLf)
         End If
-        db.SetLispSymbol("foo", tv)
+        doc.SetLispSymbol("foo", tv)
         Return tv
     End Function
 
