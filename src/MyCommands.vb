@@ -303,13 +303,11 @@ Public Class MyCommands
             values = New TypedValue(LispDataType.Text, "My Value")
             dwg.Editor.WriteMessage(vbLf + "String assigned")
         Else
-            values = New TypedValue()
             values = rb.AsArray()
             ' UBound is the last index, so one is added to get the count; three items give UBound
             ' 2.
             dwg.Editor.WriteMessage(vbLf + "Items in value: " + CStr(UBound(values) + 1))
-            For Each args In values
-                Dim rtv As TypedValue = args
+            For Each rtv As TypedValue In values
                 Select Case rtv.TypeCode
                     Case LispDataType.ListBegin : dwg.Editor.WriteMessage(vbLf + "List - Begin assigned")
                         Exit Select
